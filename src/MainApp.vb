@@ -197,7 +197,7 @@ Public Class MainApp
             config.Columns("noteID").AutoIncrementStep = 1
             ' noteIndex is the 0-based position in the bar. Delete and move keep it contiguous
             ' from 0 to Count-1.
-            config.Columns.Add("noteIndex")
+            config.Columns.Add("noteIndex", GetType(Integer))
             config.Columns.Add("noteX")
             config.Columns.Add("noteY")
             config.Columns.Add("noteWidth")
