@@ -31,6 +31,8 @@ Public Class Note
     txtTitle.Font = New Font("Verdana", 14)
     txtTitle.TextAlign = HorizontalAlignment.Center
     txtTitle.ContextMenuStrip = contextTitle
+    ' Mono gives a TextBox its own edit menu, which would open instead of the title menu.
+    txtTitle.ContextMenu = Nothing
     txtTitle.BorderStyle = BorderStyle.None
     txtTitle.Cursor = Cursors.Arrow
     Controls.Add(txtTitle)
