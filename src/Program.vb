@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Start of the program: App is the running bar that the note windows save through.
 ''' </summary>
-Module Program
+Public Module Program
   Public App As MainApp
 
   Sub Main()
