@@ -98,11 +98,15 @@ Public Class NoteTests
   <Fact>
   Sub MovingResizingAndClosingSaveTheNote()
     note.Location = New Point(220, 130)
+    Dim row = Reload().Rows(0)
+    Assert.Equal(New Point(220, 130), New Point(row("noteX"), row("noteY")))
     note.Size = New Size(300, 150)
     CallHidden(note, "OnResizeEnd", EventArgs.Empty)
+    row = Reload().Rows(0)
+    Assert.Equal(New Size(300, 150), New Size(row("noteWidth"), row("noteHeight")))
     App.config.Rows(0)("noteTitle") = "Kept"
     CallHidden(Title.Controls.OfType(Of Label).Single(), "OnClick", EventArgs.Empty)
     Assert.False(note.Visible)
-    Assert.Equal({"220", "130", "300", "150", "Kept"}, Reload().Rows(0).ItemArray.Skip(2).Take(5).Select(Function(v) CStr(v)))
+    Assert.Equal("Kept", Reload().Rows(0)("noteTitle"))
   End Sub
 End Class
