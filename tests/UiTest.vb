@@ -12,7 +12,7 @@ Public MustInherit Class UiTest
   Protected ReadOnly DataFolder As String = Path.Combine(Path.GetTempPath(), "StickyNotes.Tests", Guid.NewGuid().ToString())
   ''' <summary>The text of the last message box answered.</summary>
   Protected Answered As String
-  Private answerer As New Timer With {.Interval = 50}
+  Private answerer As Timer
 
   Sub New()
     Environment.SetEnvironmentVariable("XDG_DATA_HOME", DataFolder)
@@ -22,7 +22,7 @@ Public MustInherit Class UiTest
   End Sub
 
   Sub Dispose() Implements IDisposable.Dispose
-    answerer.Dispose()
+    answerer?.Dispose()
     For Each f In Application.OpenForms.Cast(Of Form).ToList()
       f.Dispose()
     Next
