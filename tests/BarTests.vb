@@ -10,7 +10,7 @@ Public Class BarTests
     Assert.Equal("Untitled", tab.Text)
     Assert.Equal("d7f1f9", tab.color)
     Assert.Equal(0, App.Left)
-    Dim stored = File.ReadAllText(Directory.GetFiles(DataFolder, "user.config", SearchOption.AllDirectories).Single())
+    Dim stored = File.ReadAllText(NotesFile)
     Assert.DoesNotContain("Untitled", stored)
     Assert.Equal("Blue", Reload().Rows(0)("noteBG"))
   End Sub
@@ -90,12 +90,12 @@ Public Class BarTests
   Sub MovingTheFirstUpOrTheLastDownChangesNothing()
     MakeNotes("A", "B")
     App.saveConfig()
-    Dim notesFile = Directory.GetFiles(DataFolder, "user.config", SearchOption.AllDirectories).Single()
-    File.Delete(notesFile)
+    Dim stored = NotesFile
+    File.Delete(stored)
     Choose(Tabs()(0), "Move Up")
     Choose(Tabs()(1), "Move Down")
     Assert.Equal("A,B", Order())
-    Assert.False(File.Exists(notesFile))
+    Assert.False(File.Exists(stored))
   End Sub
 
   <Fact>

@@ -29,6 +29,13 @@ Public MustInherit Class UiTest
     Directory.Delete(DataFolder, True)
   End Sub
 
+  ''' <summary>The notes file the bar writes under this test's folder.</summary>
+  Protected ReadOnly Property NotesFile As String
+    Get
+      Return Directory.GetFiles(DataFolder, "user.config", SearchOption.AllDirectories).Single()
+    End Get
+  End Property
+
   Shared Sub CallHidden(target As Object, name As String, ParamArray args() As Object)
     Dim flags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
     target.GetType().GetMethods(flags).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length).Invoke(target, args)
