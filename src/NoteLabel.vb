@@ -69,9 +69,11 @@ Public Class NoteLabel
       Dim polyPoints3 As Point() = New Point(3) {New Point(0, Me.Height - 4), New Point(Me.Width, Me.Height - 10 - 4), New Point(Me.Width, Me.Height - 10 + 1), New Point(0, Me.Height + 1)}
       Dim polyPoints2 As Point() = New Point(3) {New Point(0, 0), New Point(Me.Width, 10), New Point(Me.Width, 12), New Point(0, 2)}
 
-      e.Graphics.FillPolygon(New SolidBrush(ColorTranslator.FromHtml("#" & noteColor)), polyPoints)
-      e.Graphics.FillPolygon(New SolidBrush(System.Drawing.Color.FromArgb(100, 80, 80, 80)), polyPoints3)
-      e.Graphics.FillPolygon(New SolidBrush(System.Drawing.Color.FromArgb(40, 0, 0, 0)), polyPoints2)
+      Using bodyBrush As New SolidBrush(ColorTranslator.FromHtml("#" & noteColor)), bottomBrush As New SolidBrush(System.Drawing.Color.FromArgb(100, 80, 80, 80)), topBrush As New SolidBrush(System.Drawing.Color.FromArgb(40, 0, 0, 0))
+        e.Graphics.FillPolygon(bodyBrush, polyPoints)
+        e.Graphics.FillPolygon(bottomBrush, polyPoints3)
+        e.Graphics.FillPolygon(topBrush, polyPoints2)
+      End Using
 
       ' Text starts 15 px down with its top against the right edge and runs downward.
       e.Graphics.TranslateTransform(Me.Width, 15)
