@@ -89,7 +89,6 @@ Public Class BarTests
   <Fact>
   Sub MovingTheFirstUpOrTheLastDownChangesNothing()
     MakeNotes("A", "B")
-    App.saveConfig()
     Dim stored = NotesFile
     File.Delete(stored)
     Choose(Tabs()(0), "Move Up")
