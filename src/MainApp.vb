@@ -12,8 +12,7 @@ Public Class MainApp
     Inherits Form
 
     ''' <summary>
-    ''' Values follow the shell's app bar message order. CreateAppBar and ABSetPos pass 0, 2 and 3
-    ''' as literals, so reordering breaks them.
+    ''' Values follow the shell's app bar message order, so reordering breaks the calls.
     ''' </summary>
     Private Enum ABMsg
         ABM_NEW = 0
@@ -478,8 +477,8 @@ Public Class MainApp
         uCallBack = RegisterWindowMessage("AppBarMessage")
         abd.uCallbackMessage = uCallBack
 
-        ' 0 is ABM_NEW, and registration must come before any position query.
-        SHAppBarMessage(0, abd)
+        ' Registration must come before any position query.
+        SHAppBarMessage(ABMsg.ABM_NEW, abd)
         ABSetPos()
     End Sub
 
@@ -487,19 +486,17 @@ Public Class MainApp
         Dim abd As New APPBARDATA()
         abd.cbSize = Marshal.SizeOf(abd)
         abd.hWnd = Me.Handle
-        ' 0 is ABE_LEFT.
-        abd.uEdge = 0
+        abd.uEdge = ABEdge.ABE_LEFT
         abd.rc.top = 0
         abd.rc.bottom = SystemInformation.PrimaryMonitorSize.Height
         abd.rc.left = 0
         abd.rc.right = Me.Size.Width
-        ' 2 is ABM_QUERYPOS, and the shell may shift rc to avoid other bars. right is then
-        ' recomputed from the returned left so the width stays the form width.
-        SHAppBarMessage(2, abd)
+        ' The shell may shift rc to avoid other bars. right is then recomputed from the returned
+        ' left so the width stays the form width.
+        SHAppBarMessage(ABMsg.ABM_QUERYPOS, abd)
         abd.rc.right = abd.rc.left + Me.Size.Width
-        ' 3 is ABM_SETPOS, which reserves the strip. MoveWindow then places the form in the
-        ' granted rectangle.
-        SHAppBarMessage(3, abd)
+        ' ABM_SETPOS reserves the strip. MoveWindow then places the form in the granted rectangle.
+        SHAppBarMessage(ABMsg.ABM_SETPOS, abd)
         MoveWindow(abd.hWnd, abd.rc.left, abd.rc.top, abd.rc.right - abd.rc.left, abd.rc.bottom - abd.rc.top, True)
     End Sub
 End Class
