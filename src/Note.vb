@@ -133,7 +133,7 @@ Public Class Note
     AddHandler XClose.Click, AddressOf XClose_Click
     AddHandler rtbText.KeyDown, AddressOf rtbText_KeyDown
     AddHandler rtbText.TextChanged, AddressOf rtbText_TextChanged
-    AddHandler txtTitle.KeyDown, AddressOf txtTitle_KeyUp
+    AddHandler txtTitle.KeyDown, AddressOf txtTitle_KeyDown
     AddHandler txtTitle.LostFocus, AddressOf txtTitle_LostFocus
     AddHandler txtTitle.MouseDown, AddressOf txtTitle_MouseDown
   End Sub
@@ -150,7 +150,7 @@ Public Class Note
   ''' <summary>
   ''' ResizeEnd fires once when a drag resize ends, not at each step.
   ''' </summary>
-  Private Sub Me_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.ResizeEnd
+  Private Sub Me_ResizeEnd(sender As Object, e As EventArgs) Handles MyBase.ResizeEnd
     If Not Me.Width = noteRow("noteWidth") Or Not Me.Height = noteRow("noteHeight") Then
       noteRow("noteWidth") = Me.Width
       noteRow("noteHeight") = Me.Height
@@ -172,9 +172,9 @@ Public Class Note
   End Sub
 
   ''' <summary>
-  ''' Attached to KeyDown; Enter commits the title through the same path as leaving the box.
+  ''' Enter commits the title through the same path as leaving the box.
   ''' </summary>
-  Private Sub txtTitle_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs)
+  Private Sub txtTitle_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
     If e.KeyCode = Keys.Enter Then
       txtTitle_LostFocus(Nothing, Nothing)
     End If
