@@ -222,7 +222,7 @@ Public Class MainApp
         Controls.Clear()
         Dim dr() As DataRow = config.Select("", "noteIndex ASC")
         For Each r As DataRow In dr
-            createNote(CStr(r("noteId")), CStr(r("noteTitle")), getColorHex(CStr(r("noteBG"))))
+            createNoteLabel(CStr(r("noteId")), CStr(r("noteTitle")), getColorHex(CStr(r("noteBG"))))
         Next
 
         ' If the last label overruns the form, label i moves up delta/(n-1)*i. The first label
@@ -236,7 +236,7 @@ Public Class MainApp
         End If
     End Sub
 
-    Private Sub createNote(noteId As String, noteName As String, noteColor As String)
+    Private Sub createNoteLabel(noteId As String, noteName As String, noteColor As String)
         Dim lbl As New NoteLabel(CInt(noteId), noteName, noteColor)
 
         lbl.Font = New Font("Vendana", 14)
