@@ -83,7 +83,7 @@ Public Class MainApp
     Private Declare Function MoveWindow Lib "user32" (ByVal hwnd As Integer, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal bRepaint As Integer) As Integer
 
     Private curPos As Point
-    Private cusTime As New Timer
+    Private cursorTimer As New Timer
     ''' <summary>
     ''' -999 marks this bar. noteID starts at 1, so no note form can share it, and "Hide All" closes
     ''' every form whose id differs.
@@ -125,8 +125,8 @@ Public Class MainApp
 
 
         'Set up context menu
-        cusTime.Interval = 10
-        AddHandler cusTime.Tick, AddressOf cusTime_Tick
+        cursorTimer.Interval = 10
+        AddHandler cursorTimer.Tick, AddressOf cursorTimer_Tick
         contextMain.ShowImageMargin = False
         AddHandler contextMain.ItemClicked, AddressOf contextMain_ItemClicked
 
@@ -438,7 +438,7 @@ Public Class MainApp
         csEncrypt.Close()
     End Sub
 
-    Private Sub cusTime_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub cursorTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
         GetCursorPos(curPos)
 
         ' Auto-hide: the cursor at x=0 shows the bar. Past 25 px the bar moves to -30, off-screen,
@@ -451,7 +451,7 @@ Public Class MainApp
     End Sub
     Private Sub pin()
         CreateAppBar()
-        cusTime.Stop()
+        cursorTimer.Stop()
 
         Me.Left = 0
         pinned = True
@@ -463,7 +463,7 @@ Public Class MainApp
         SHAppBarMessage(ABMsg.ABM_REMOVE, abData)
 
         ' The timer polls the cursor every 10 ms only while unpinned.
-        cusTime.Start()
+        cursorTimer.Start()
 
         pinned = False
         Me.Left = -30
