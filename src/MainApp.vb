@@ -146,18 +146,18 @@ Public Class MainApp
         contextMain.Items.Add("About")
         contextMain.Items.Add("Exit")
 
-        'CREATE PASSWORD
-        Dim pwd1() As Byte = New Byte(31) {} 'Placeholder: 32-byte key
+        'CREATE KEY
+        Dim key() As Byte = New Byte(31) {} 'Placeholder: 32-byte key
         Dim IV() As Byte = New Byte(15) {} 'Placeholder: 16-byte IV
 
-        Dim KeyVB As New RijndaelManaged
+        Dim cipher As New RijndaelManaged
 
-        KeyVB.Mode = CipherMode.CBC
+        cipher.Mode = CipherMode.CBC
 
         enc = New UTF8Encoding
 
-        encryptor = KeyVB.CreateEncryptor(pwd1, IV)
-        decryptor = KeyVB.CreateDecryptor(pwd1, IV)
+        encryptor = cipher.CreateEncryptor(key, IV)
+        decryptor = cipher.CreateDecryptor(key, IV)
 
         'load config
         If File.Exists(configFile) Then
