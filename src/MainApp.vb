@@ -415,8 +415,8 @@ Public Class MainApp
         ' Unknown colour names fall back to black.
         Return "000000"
     End Function
-    Public Sub saveConfig(Optional ByVal str As Integer = 0)
-        Debug.Print(str)
+    Public Sub saveConfig(Optional ByVal caller As Integer = 0)
+        Debug.Print(caller)
         Dim configXML As String
         Dim enc As New UTF8Encoding
         Using memStream As New MemoryStream
