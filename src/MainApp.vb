@@ -418,7 +418,6 @@ Public Class MainApp
     Public Sub saveConfig(Optional ByVal caller As Integer = 0)
         Debug.Print(caller)
         Dim configXML As String
-        Dim enc As New UTF8Encoding
         Using memStream As New MemoryStream
             config.WriteXml(memStream, XmlWriteMode.WriteSchema)
             configXML = System.Text.Encoding.UTF8.GetString(memStream.ToArray)
