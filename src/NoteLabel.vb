@@ -65,14 +65,14 @@ Public Class NoteLabel
 
       ' Right edge inset 10 px at both ends gives the slant; the two translucent bands shade the
       ' bottom and top edges over the body.
-      Dim polyPoints As Point() = New Point(3) {New Point(0, 0), New Point(Me.Width, 10), New Point(Me.Width, Me.Height - 10), New Point(0, Me.Height)}
-      Dim polyPoints3 As Point() = New Point(3) {New Point(0, Me.Height - 4), New Point(Me.Width, Me.Height - 10 - 4), New Point(Me.Width, Me.Height - 10 + 1), New Point(0, Me.Height + 1)}
-      Dim polyPoints2 As Point() = New Point(3) {New Point(0, 0), New Point(Me.Width, 10), New Point(Me.Width, 12), New Point(0, 2)}
+      Dim bodyPoints As Point() = New Point(3) {New Point(0, 0), New Point(Me.Width, 10), New Point(Me.Width, Me.Height - 10), New Point(0, Me.Height)}
+      Dim bottomPoints As Point() = New Point(3) {New Point(0, Me.Height - 4), New Point(Me.Width, Me.Height - 10 - 4), New Point(Me.Width, Me.Height - 10 + 1), New Point(0, Me.Height + 1)}
+      Dim topPoints As Point() = New Point(3) {New Point(0, 0), New Point(Me.Width, 10), New Point(Me.Width, 12), New Point(0, 2)}
 
       Using bodyBrush As New SolidBrush(ColorTranslator.FromHtml("#" & noteColor)), bottomBrush As New SolidBrush(System.Drawing.Color.FromArgb(100, 80, 80, 80)), topBrush As New SolidBrush(System.Drawing.Color.FromArgb(40, 0, 0, 0))
-        e.Graphics.FillPolygon(bodyBrush, polyPoints)
-        e.Graphics.FillPolygon(bottomBrush, polyPoints3)
-        e.Graphics.FillPolygon(topBrush, polyPoints2)
+        e.Graphics.FillPolygon(bodyBrush, bodyPoints)
+        e.Graphics.FillPolygon(bottomBrush, bottomPoints)
+        e.Graphics.FillPolygon(topBrush, topPoints)
       End Using
 
       ' Text starts 15 px down with its top against the right edge and runs downward.
